@@ -152,8 +152,8 @@ Public Class ClientSidePage
 
     ''' <summary>
     ''' The block is registered once per page, so the saved value and resetDDLIndex always refer to
-    ''' the first list passed in. The handler ends in "else " so that the AutoPostBack script
-    ''' ASP.NET appends after it runs only when the user confirms.
+    ''' the first list passed in. The handler returns when the user cancels, so that the AutoPostBack
+    ''' script ASP.NET appends after it (behind a ";") runs only when the user confirms.
     ''' </summary>
     Public Sub ConfirmOnChange(ByVal ddl As DropDownList, ByVal message As String)
         ' Register the client-side script block - this needs to be done only once
@@ -168,7 +168,7 @@ Public Class ClientSidePage
         End If
 
         ' Add the client-side script to the onchange event
-        ddl.Attributes("onchange") = "if (!confirm('" + message.Replace("'", "\'") + "')) resetDDLIndex(); else "
+        ddl.Attributes("onchange") = "if (!confirm('" + message.Replace("'", "\'") + "')) { resetDDLIndex(); return; }"
     End Sub
 
 #End Region
