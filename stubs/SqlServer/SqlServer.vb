@@ -11,6 +11,7 @@ Imports MySqlConnector
 
 Module SqlServer
 
+    ' SQL_Latin1_General_CP1_CI_AS: SqlClient needs a collation to send string parameters.
     Private ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
     Private mariaDb As String
 
@@ -225,7 +226,7 @@ Module SqlServer
                 Case TypeCode.Decimal : types(i) = New Byte() {&H6A, 17, 38, CByte(schema(i).NumericScale.GetValueOrDefault())}
                 Case TypeCode.Single, TypeCode.Double : types(i) = New Byte() {&H6D, 8}
                 Case TypeCode.DateTime : types(i) = New Byte() {&H6F, 8}
-                Case Else : types(i) = New Byte() {&HE7, &H40, &H1F, &H9, &H4, &HD0, &H0, &H34} ' NVARCHAR(4000)
+                Case Else : types(i) = New Byte() {&HE7, &H40, &H1F}.Concat(Collation).ToArray() ' NVARCHAR(4000)
             End Select
             w.Write(0) : w.Write(CUShort(1)) ' user type, flags: nullable
             w.Write(types(i))
