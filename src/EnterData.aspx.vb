@@ -70,8 +70,10 @@ Public Class EnterData
             Name = dataReader("Name").ToString()
         Else
             ' An unknown customer ends the request here, before any question controls are created.
+            dataReader.Close()
             Throw New ArgumentException("No customer with CustomerID " & CustomerID & " was found in the database!")
         End If
+        dataReader.Close()
 
         ' ************** Step 1. C. Load and dynamically instantiate the appropriate UI building blocks ****************
 
@@ -149,7 +151,7 @@ Public Class EnterData
                         ' answer must have a value in the column that matches its type.
                         state.Answer = Convert.ToInt32(dataReader("IntegerAnswer"))
                     Case DQDataTypes.Double
-                        state.Answer = Convert.ToSingle(dataReader("DoubleAnswer"))
+                        state.Answer = Convert.ToDouble(dataReader("DoubleAnswer"))
                     Case DQDataTypes.Date
                         state.Answer = Convert.ToDateTime(dataReader("DateAnswer"))
                     Case DQDataTypes.Currency
@@ -234,7 +236,7 @@ Public Class EnterData
                 params(6) = paramCurrencyAnswer
                 params(7) = paramBooleanAnswer
                 SqlHelper.ExecuteReader(ConfigurationSettings.AppSettings("connectionString"), CommandType.StoredProcedure, _
-                    "dq_AddDynamicAnswer", params)
+                    "dq_AddDynamicAnswer", params).Close()
             End If
         Next
 

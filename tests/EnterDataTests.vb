@@ -27,6 +27,7 @@ Public Class EnterDataTests
             Assert.Contains("value=""" & answer(0) & """ name=""dq2$dqAnswer""", page)
             Assert.Contains("<option selected=""selected"" value=""" & answer(1) & """>", page)
         Next
+        Assert.InRange(OpenDatabaseConnections(), 0, 2)
     End Sub
 
     <Fact>
@@ -49,9 +50,14 @@ Public Class EnterDataTests
 
     <Fact>
     Public Sub UnknownMissingOrMalformedIdEndsInTheCodesException()
+        ' A customer's page, which needs two connections at once, before and after the failed
+        ' lookups: the second time it finds the pooled ones free.
+        GetPage("EnterData.aspx?ID=2")
         Assert.Contains("No customer with CustomerID 99 was found in the database!", GetPage("EnterData.aspx?ID=99"))
         Assert.Contains("No customer with CustomerID 0 was found in the database!", GetPage("EnterData.aspx"))
         Assert.Contains("System.FormatException", GetPage("EnterData.aspx?ID=abc"))
+        GetPage("EnterData.aspx?ID=2")
+        Assert.InRange(OpenDatabaseConnections(), 0, 2)
     End Sub
 
 End Class

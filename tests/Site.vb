@@ -1,5 +1,9 @@
 Imports System.Net.Http
 Imports System.Text.RegularExpressions
+Imports Xunit
+
+' One request at a time, so that the site's open database connections can be counted.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>The site as ./run serves it, asked over HTTP as a browser would.</summary>
 Public Module Site
@@ -25,6 +29,16 @@ Public Module Site
 
     Public Function Text(ByVal response As HttpResponseMessage) As String
         Return response.Content.ReadAsStringAsync().Result
+    End Function
+
+    ''' <summary>
+    ''' Connections open to the SQL Server stand-in (port 14330, 37FA in /proc/net/tcp). A request
+    ''' holds at most two at once (a product question reads while the questions are read), so more
+    ''' mean that a reader was left open.
+    ''' </summary>
+    Public Function OpenDatabaseConnections() As Integer
+        Return IO.File.ReadLines("/proc/net/tcp").Select(Function(line) line.Split(" "c, StringSplitOptions.RemoveEmptyEntries)).
+            Count(Function(fields) fields(1).EndsWith(":37FA") AndAlso fields(3) = "01")
     End Function
 
 End Module
