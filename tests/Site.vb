@@ -12,7 +12,7 @@ Public Module Site
         .BaseAddress = New Uri("http://127.0.0.1:8080/")}
 
     Public Function GetPage(ByVal url As String) As String
-        Return Client.GetAsync(url).Result.Content.ReadAsStringAsync().Result
+        Return Text(Client.GetAsync(url).Result)
     End Function
 
     ''' <summary>Posts the page's form back with its hidden fields (view state) and the given fields.</summary>
