@@ -1,4 +1,4 @@
-<%@ Page AutoEventWireup="false" Inherits="DynamicControls._Default1" %>
+<%@ Page AutoEventWireup="false" Inherits="DynamicControls._Default" %>
 <html>
 <head><title>Customers</title></head>
 <body>

@@ -4,7 +4,7 @@ Imports Microsoft.ApplicationBlocks.Data
 ''' <summary>
 ''' Start page listing all customers.
 ''' </summary>
-Public Class _Default1
+Public Class _Default
     Inherits System.Web.UI.Page
     Protected WithEvents dgCustomers As System.Web.UI.WebControls.DataGrid
 
